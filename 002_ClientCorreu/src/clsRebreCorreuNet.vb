@@ -271,6 +271,8 @@ Public Class clsRebreCorreuNet
 
 #Region "Private Methods"
     Private Sub Neteja()
+        ' Nothing was opened when ObrirConnexio returned before connecting.
+        If Servidor Is Nothing Then Return
         If FerServirSSLIntern Then
             CanalSegur.Close()
             CanalSegur.Dispose()
