@@ -5,7 +5,7 @@ set -euo pipefail
 cd "$(dirname "$0")/SmsAlertStub"
 dotnet build -nologo -v q SmsAlertStub.vbproj
 pkill -f "SmsAlertStub.exe 8089 " || true
-nohup mono bin/Debug/net48/SmsAlertStub.exe 8089 backend secret > /tmp/sms-stub.log 2>&1 &
+nohup mono bin/Debug/net48/SmsAlertStub.exe 8089 backend secret </dev/null >/tmp/sms-stub.log 2>&1 &
 for i in $(seq 50); do
   (exec 3<>/dev/tcp/127.0.0.1/8089) 2>/dev/null && exit 0
   sleep 0.2
