@@ -29,19 +29,19 @@ Friend Module Bustia
     ' of the mailbox.
     Public Function EsperaMissatges(ByVal Marca As String, ByVal Quants As Integer, Optional ByVal Esborra As Boolean = True) As List(Of String)
         Dim Limit As DateTime = DateTime.Now.AddSeconds(10)
-        Dim Arxius As New List(Of String)
         Do
-            Arxius = (From Carpeta In {"new", "cur"}
-                      Where Directory.Exists(Path.Combine(Maildir, Carpeta))
-                      From Arxiu In Directory.GetFiles(Path.Combine(Maildir, Carpeta))
-                      Where File.ReadAllText(Arxiu, Encoding.GetEncoding(28591)).Contains(Marca)
-                      Select Arxiu).ToList()
-            If Arxius.Count >= Quants OrElse DateTime.Now > Limit Then Exit Do
+            Dim Trobats = (From Carpeta In {"new", "cur"}
+                           Where Directory.Exists(Path.Combine(Maildir, Carpeta))
+                           From Arxiu In Directory.GetFiles(Path.Combine(Maildir, Carpeta))
+                           Let Text = File.ReadAllText(Arxiu, Encoding.GetEncoding(28591))
+                           Where Text.Contains(Marca)
+                           Select Arxiu, Text).ToList()
+            If Trobats.Count >= Quants OrElse DateTime.Now > Limit Then
+                If Esborra Then Trobats.ForEach(Sub(t) File.Delete(t.Arxiu))
+                Return Trobats.Select(Function(t) t.Text.Replace(vbLf, vbCrLf)).ToList()
+            End If
             Thread.Sleep(100)
         Loop
-        Dim Missatges As List(Of String) = Arxius.Select(Function(a) File.ReadAllText(a, Encoding.GetEncoding(28591)).Replace(vbLf, vbCrLf)).ToList()
-        If Esborra Then Arxius.ForEach(AddressOf File.Delete)
-        Return Missatges
     End Function
 
     ' Decodes the encoded words of the headers (RFC 2047) and the quoted-printable body, which
