@@ -10,8 +10,7 @@ here=$(cd "$(dirname "$0")" && pwd)
 domain=localhost.localdomain
 user=prova password=prova123
 
-if ! command -v postfix >/dev/null || ! command -v dovecot >/dev/null || ! [ -d /etc/dovecot ] \
-   || ! dpkg -s dovecot-pop3d ca-certificates-mono >/dev/null 2>&1; then
+if ! dpkg -s postfix dovecot-pop3d ca-certificates-mono >/dev/null 2>&1; then
   echo "postfix postfix/main_mailer_type select Local only" | debconf-set-selections
   echo "postfix postfix/mailname string localhost" | debconf-set-selections
   apt-get update -q

@@ -94,11 +94,9 @@ Module SmsAlertStub
             Case "sendSMS"
                 If Desti = "" Then Return "ERROR: no destination"
                 If Camp(Peticio, "text") = "" Then Return "ERROR: no text"
-                SyncLock Missatges
-                    UltimId += 1
-                    Missatges(UltimId.ToString()) = Desti
-                    Return UltimId.ToString()
-                End SyncLock
+                UltimId += 1
+                Missatges(UltimId.ToString()) = Desti
+                Return UltimId.ToString()
             Case "statusSMS"
                 Dim Guardat As String = Nothing
                 If Not Missatges.TryGetValue(Camp(Peticio, "msgID").Trim(), Guardat) Then Return "ERROR: unknown message"

@@ -86,12 +86,11 @@ Public Class CorreuTest
 
         Assert.True(Correu.RecepcioObrirConnexio("localhost", Port, Usuari, Contrassenya, TLS))
         Dim Quants As Integer = Correu.RecepcioQuantsMissatgesHiHa()
-        Dim Trobats As List(Of Integer) = Enumerable.Range(1, Quants).Where(Function(n) Correu.RecepcioBaixarUnMissatge(n).Contains("Subject: POP3 " & Marca)).ToList()
-        Assert.Single(Trobats)
-        Dim Text As String = Correu.RecepcioBaixarUnMissatge(Trobats(0))
+        Dim Missatges As List(Of String) = Enumerable.Range(1, Quants).Select(Function(n) Correu.RecepcioBaixarUnMissatge(n)).ToList()
+        Dim Text As String = Assert.Single(Missatges, Function(m) m.Contains("Subject: POP3 " & Marca))
         Assert.StartsWith("Return-Path: ", Text)
         Assert.EndsWith("Cos " & Marca & vbCrLf, Text)
-        Assert.True(Correu.RecepcioEliminarUnMissatge(Trobats(0)))
+        Assert.True(Correu.RecepcioEliminarUnMissatge(Missatges.IndexOf(Text) + 1))
         Correu.RecepcioTancarConnexio()
 
         Assert.True(Correu.RecepcioObrirConnexio("localhost", Port, Usuari, Contrassenya, TLS))
