@@ -140,20 +140,26 @@ Module modEncriptacio
         '
         Dim TamanyActual As Integer
         Try
-            ' La clau ha de ser de 24 caràcters de llargada
-            TamanyActual = Clau.Length()
+            ' La clau ha de ser de 24 bytes de llargada
+            TamanyActual = Encoding.UTF8.GetByteCount(Clau)
+            If TamanyActual <= 8 Then
+                ' Amb 8 bytes o menys, les dues últimes parts de
+                ' 8 bytes serien iguals i Triple DES rebutjaria
+                ' la clau per feble: la del mig es completa amb Z.
+                Clau = Clau & StrDup(8 - TamanyActual, CaracterPerOmplir) & StrDup(8, "Z"c)
+                TamanyActual = 16
+            End If
             If TamanyActual < TamanyClau Then
                 ' Completar la complau amb les X fins
                 ' arribar a la llargada idònia.
                 Clau = Clau & StrDup( _
                  (TamanyClau - TamanyActual), CaracterPerOmplir)
-            Else
-                ' Tallar la clau, si n'hi ha més del compte
-                Clau = Clau.Substring(0, TamanyClau)
             End If
             ' La clau desada ha de ser un array de bytes,
-            ' de manera que la convertirem
+            ' de manera que la convertirem, i tallarem
+            ' els bytes que n'hi hagi de més del compte
             ConvertirClauABytes = Encoding.UTF8.GetBytes(Clau)
+            ReDim Preserve ConvertirClauABytes(TamanyClau - 1)
         Catch excep As Exception
             ' Cas que es produeixi un error, es torna un
             ' array nul

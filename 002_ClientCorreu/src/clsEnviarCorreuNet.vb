@@ -301,7 +301,7 @@ Public Class clsEnviarCorreuNet
         ImgHref = ExtreureImatges(TexteIntern, PosImg)
         While ImgHref <> ""
             ' Si la imatge esta a la xarxa no es tracta
-            If Left(ImgHref, 5) = "http:" Then
+            If Left(ImgHref, 5) = "http:" Or Left(ImgHref, 6) = "https:" Then
             Else
                 ' Afegeis la imatge com a enllaç 
                 CIDImg = SolsNomArxiu(ImgHref)
@@ -352,25 +352,29 @@ Public Class clsEnviarCorreuNet
         Dim Resultat As String
         Dim Iterador As Integer
         Dim NomArxiu As String
-        Dim MVAlternativa As System.Net.Mail.AlternateView
+        Dim MVAlternativa As System.Net.Mail.AlternateView = Nothing
         Dim MAnnexes As System.Net.Mail.Attachment
-        Dim SMTP As System.Net.Mail.SmtpClient
+        Dim SMTP As System.Net.Mail.SmtpClient = Nothing
         Dim MCredencial As System.Net.NetworkCredential
+        ' The defaults below hold for this send only; the fields keep what was set.
+        Dim NomFromEnviament As String = NomFrom
+        Dim AdrecaReplyToEnviament As String = AdrecaReplyTo
+        Dim NomReplyToEnviament As String = NomReplyTo
         Try
             ' ----------------------------------------------------------------
             '   Preparar els camps d'adreça, desti i resposta
             ' ----------------------------------------------------------------
-            If NomFrom = "" Then
-                NomFrom = AdrecaFrom
+            If NomFromEnviament = "" Then
+                NomFromEnviament = AdrecaFrom
             End If
-            If AdrecaReplyTo = "" Then
-                AdrecaReplyTo = AdrecaFrom
+            If AdrecaReplyToEnviament = "" Then
+                AdrecaReplyToEnviament = AdrecaFrom
             End If
-            If NomReplyTo = "" Then
-                NomReplyTo = AdrecaReplyTo
+            If NomReplyToEnviament = "" Then
+                NomReplyToEnviament = AdrecaReplyToEnviament
             End If
-            CorreuSortint.From = New System.Net.Mail.MailAddress(AdrecaFrom, NomFrom)
-            CorreuSortint.ReplyTo = New System.Net.Mail.MailAddress(AdrecaReplyTo, NomReplyTo)
+            CorreuSortint.From = New System.Net.Mail.MailAddress(AdrecaFrom, NomFromEnviament)
+            CorreuSortint.ReplyTo = New System.Net.Mail.MailAddress(AdrecaReplyToEnviament, NomReplyToEnviament)
             ' Sender always carries the From address, even when a different reply address is set.
             CorreuSortint.Sender = New System.Net.Mail.MailAddress(AdrecaFrom)
             If VectorAdrecesDestiTo IsNot Nothing Then
@@ -444,11 +448,9 @@ Public Class clsEnviarCorreuNet
                 MCredencial = New System.Net.NetworkCredential(UsuariSMTPIntern, _
                                                     ContrassenyaSMTPIntern)
                 SMTP.Credentials = MCredencial
-                ' EnableSsl is set only inside the authentication branch, so FerServirSSL has an
-                ' effect only when AutentificacioSMTP is True.
-                If FerServirSSLIntern Then
-                    SMTP.EnableSsl = True
-                End If
+            End If
+            If FerServirSSLIntern Then
+                SMTP.EnableSsl = True
             End If
             ' ----------------------------------------------------------------
             '   Envia el missatge
@@ -459,7 +461,14 @@ Public Class clsEnviarCorreuNet
             Resultat = "ER: " + ex.Message
         Catch ex As System.Net.Mail.SmtpException
             Resultat = "ER: " + ex.Message
+        Catch ex As Exception
+            ' An attachment that can't be opened or an empty address, for example.
+            Resultat = "ER: " + ex.Message
         End Try
+        ' The linked images belong to this object and serve the next send too, so disposing the
+        ' message must not close them.
+        If MVAlternativa IsNot Nothing Then MVAlternativa.LinkedResources.Clear()
+        If SMTP IsNot Nothing Then SMTP.Dispose()
         CorreuSortint.Dispose()
         Return (Resultat)
     End Function
@@ -520,7 +529,7 @@ Public Class clsEnviarCorreuNet
     '  registre per saber el tipus
     ' ---------------------------------------------------------------------
     Private Function ObtenirTipusArxiu(ByVal NomArxiu As String, Optional ByVal ValorDefecte As String = "application/octet-stream") As String
-        Dim ClauRegistre As Microsoft.Win32.RegistryKey
+        Dim ClauRegistre As Microsoft.Win32.RegistryKey = Nothing
         Dim PosPunt As Integer
         Dim TipusDadesRegistre As Microsoft.Win32.RegistryValueKind
         Dim ClauContentType As String = ""
@@ -545,6 +554,7 @@ Public Class clsEnviarCorreuNet
             End If
             ClauRegistre.Close()
         Catch ex As Exception
+            If ClauRegistre IsNot Nothing Then ClauRegistre.Close()
             Return ValorDefecte
         End Try
         Return ClauContentType

@@ -137,8 +137,9 @@ Public Class clsRebreCorreuNet
             End If
 
         Catch ex As Exception
-            ' Any connect or handshake exception shows a message box and returns False. The
-            ' session is not marked open.
+            ' Any connect or handshake exception closes what was opened, shows a message box and
+            ' returns False. The session is not marked open.
+            Neteja()
             MsgBox(ex.Message)
             Return False
         End Try
@@ -231,6 +232,9 @@ Public Class clsRebreCorreuNet
 
         Do
             Resposta = RebreDadesServidor(CanalCom, 3)
+            ' An -ERR reply (no such message, or a failed read) or a closed connection brings no
+            ' end marker: there is no message to return.
+            If Resposta = "" Or Left(Resposta, 4) = "-ERR" Then Return ""
 
             ' If appending raises runtime error 14, now or on an earlier chunk, only the latest
             ' chunk is kept and the message is returned empty.
@@ -245,6 +249,8 @@ Public Class clsRebreCorreuNet
                 If bProblemes Then
                     RespostaParcial = ""
                 Else
+                    ' A line that begins with "." travels with one more "." in front of it.
+                    RespostaParcial = RespostaParcial.Replace(vbCrLf & "..", vbCrLf & ".")
                     ' Drops the first line, which is the +OK status line.
                     RespostaParcial = Mid(RespostaParcial, InStr(1, RespostaParcial, vbCrLf) + 2)
                     ' Removes the trailing ".CRLF". For "+OK 4\r\nHi\r\n.\r\n" the result is
@@ -302,6 +308,8 @@ Public Class clsRebreCorreuNet
         Dim bytes(2048) As Byte
         Dim Sb As New System.Text.StringBuilder
         Dim Num As Integer = -1
+        ' One decoder for the whole reply, so a character split across two reads is kept.
+        Dim decoder As System.Text.Decoder = System.Text.Encoding.UTF8.GetDecoder
 
         Do
 
@@ -316,7 +324,6 @@ Public Class clsRebreCorreuNet
                 Exit Do
             End Try
 
-            Dim decoder As System.Text.Decoder = System.Text.Encoding.UTF8.GetDecoder
             Dim Caracters(decoder.GetCharCount(bytes, 0, Num) - 1) As Char
             decoder.GetChars(bytes, 0, Num, Caracters, 0)
             Sb.Append(Caracters)
@@ -334,7 +341,8 @@ Public Class clsRebreCorreuNet
                     End If
                 Case 3
                     'En la fase de descàrrega d'un missatge, esperem acabar una línia quan rebem LF.CRLF
-                    If (Sb.ToString.IndexOf(vbLf & "." & vbCrLf) <> -1) Then
+                    ' (o la línia sencera d'un -ERR, que no porta missatge)
+                    If (Sb.ToString.IndexOf(vbLf & "." & vbCrLf) <> -1) Or (Sb.ToString.StartsWith("-ERR") And Sb.ToString.IndexOf(vbCrLf) <> -1) Then
                         Exit Do
                     End If
             End Select

@@ -29,6 +29,10 @@ Public Class CorreuTest
         Assert.Contains("Cos amb accents: àèéíòóú ç·l", Text)
         Assert.Contains("filename=annex_" & Marca & ".txt", Text)
         Assert.Contains(Convert.ToBase64String(Encoding.ASCII.GetBytes("Contingut de l'annex " & Marca)), Text)
+
+        ' An attachment that is not there gives an error, not an exception.
+        Assert.StartsWith("ER: ", Correu.EnviaUnCorreu(Remitent, "", Usuari, "", "", "", "", False, "Sense annex " & Marca,
+                                                       "Cos", Annex & ".no", False, "localhost", 25, "", "", False))
     End Sub
 
     <Fact>
@@ -45,6 +49,11 @@ Public Class CorreuTest
 
         Assert.StartsWith("ER: ", Correu.EnviaUnCorreu(Remitent, "", Usuari, "", "", "", "", True, "SSL " & Marca,
                                                        "<p>Hola</p>", "", True, "localhost", 25, Usuari, "dolenta", True))
+
+        ' SSL without AUTH goes over TLS too: Postfix marks it ESMTPS.
+        Assert.Equal("OK", Correu.EnviaUnCorreu(Remitent, "", Usuari, "", "", "", "", False, "SSL sense AUTH " & Marca,
+                                                "Hola", "", False, "localhost", 25, "", "", True))
+        Assert.Contains("with ESMTPS ", EsperaMissatges(Marca, 1).Single())
     End Sub
 
     <Fact>
@@ -61,14 +70,22 @@ Public Class CorreuTest
         Missatge.LlegeixTexteHTMLDeArxiu(Path.Combine(Carpeta, "pagina.html").Replace("/"c, "\"c))
         Missatge.AdrecaDe = Remitent
         Missatge.AdrecaDestiTo = Usuari
-        Missatge.AdrecaResposta = "resposta@localhost.localdomain"
-        Missatge.NomResposta = "Resposta"
         Missatge.Assumpte = "HTML " & Marca
         Missatge.ServidorSMTP = "localhost"
         Assert.Equal("OK", Missatge.Enviar())
 
         Dim Rebut As String = Descodifica(EsperaMissatges(Marca, 1).Single())
         Assert.Contains("<p>Pàgina " & Marca & "</p><img src=""cid:logo.png"">", Rebut)
+        Assert.Contains("Reply-To: """ & Remitent & """ <" & Remitent & ">", Rebut)
+
+        ' The same message again, from another sender with a reply address of its own: the first
+        ' send's defaults do not stay.
+        Missatge.AdrecaDe = "altre@localhost.localdomain"
+        Missatge.AdrecaResposta = "resposta@localhost.localdomain"
+        Missatge.NomResposta = "Resposta"
+        Assert.Equal("OK", Missatge.Enviar())
+        Rebut = Descodifica(EsperaMissatges(Marca, 1).Single())
+        Assert.Contains("From: ""altre@localhost.localdomain"" <altre@localhost.localdomain>", Rebut)
         Assert.Contains("Reply-To: ""Resposta"" <resposta@localhost.localdomain>", Rebut)
     End Sub
 
@@ -81,7 +98,7 @@ Public Class CorreuTest
         Dim Marca As String = NovaMarca()
         Dim Correu As New ClientCorreu.EnviarCorreu
         Assert.Equal("OK", Correu.EnviaUnCorreu(Remitent, "", Usuari, "", "", "", "", False, "POP3 " & Marca,
-                                                "Cos " & Marca, "", False, "localhost", 25, "", "", False))
+                                                ".Punt" & vbCrLf & "Cos " & Marca, "", False, "localhost", 25, "", "", False))
         EsperaMissatges(Marca, 1, Esborra:=False)
 
         Assert.True(Correu.RecepcioObrirConnexio("localhost", Port, Usuari, Contrassenya, TLS))
@@ -89,8 +106,9 @@ Public Class CorreuTest
         Dim Missatges As List(Of String) = Enumerable.Range(1, Quants).Select(Function(n) Correu.RecepcioBaixarUnMissatge(n)).ToList()
         Dim Text As String = Assert.Single(Missatges, Function(m) m.Contains("Subject: POP3 " & Marca))
         Assert.StartsWith("Return-Path: ", Text)
-        Assert.EndsWith("Cos " & Marca & vbCrLf, Text)
+        Assert.EndsWith(vbCrLf & ".Punt" & vbCrLf & "Cos " & Marca & vbCrLf, Text)
         Assert.True(Correu.RecepcioEliminarUnMissatge(Missatges.IndexOf(Text) + 1))
+        Assert.Equal("", Correu.RecepcioBaixarUnMissatge(Missatges.IndexOf(Text) + 1))
         Correu.RecepcioTancarConnexio()
 
         Assert.True(Correu.RecepcioObrirConnexio("localhost", Port, Usuari, Contrassenya, TLS))

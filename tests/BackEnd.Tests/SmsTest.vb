@@ -30,4 +30,15 @@ Public Class SmsTest
         Assert.Equal("ERROR: wrong user or password", Client.Envia(Usuari, "dolenta", "600111222", "Missatge", "BackEnd", "", ""))
     End Sub
 
+    ' A short or empty key, and one with accents, encrypt and decrypt like any other.
+    <Theory>
+    <InlineData("")>
+    <InlineData("clau")>
+    <InlineData("clau amb accents: àèéíòóú")>
+    Public Sub EncriptaIDesencriptaAmbQualsevolClau(ByVal Clau As String)
+        Dim Encriptat As String = ClientSMS.modEncriptacio.EncriptaString128("Missatge secret", Clau)
+        Assert.DoesNotContain("ERROR", Encriptat)
+        Assert.Equal("Missatge secret", ClientSMS.modEncriptacio.DesencriptaString128(Encriptat, Clau))
+    End Sub
+
 End Class
