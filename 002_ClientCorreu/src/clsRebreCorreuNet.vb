@@ -342,7 +342,7 @@ Public Class clsRebreCorreuNet
                 Case 3
                     'En la fase de descàrrega d'un missatge, esperem acabar una línia quan rebem LF.CRLF
                     ' (o la línia sencera d'un -ERR, que no porta missatge)
-                    If (Sb.ToString.IndexOf(vbLf & "." & vbCrLf) <> -1) Or (Sb.ToString.StartsWith("-ERR") And Sb.ToString.IndexOf(vbCrLf) <> -1) Then
+                    If (Sb.ToString.IndexOf(vbLf & "." & vbCrLf) <> -1) OrElse (Sb.Length >= 4 AndAlso Sb.ToString(0, 4) = "-ERR" AndAlso Sb.ToString.IndexOf(vbCrLf) <> -1) Then
                         Exit Do
                     End If
             End Select
