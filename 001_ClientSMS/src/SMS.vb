@@ -10,12 +10,10 @@ Public Class SMS
 
     Public Function Envia(ByVal Usuari As String, ByVal Contrassenya As String, ByVal TelDesti As String, ByVal Texte As String, ByVal Remitent As String, ByVal strData As String, ByVal Hora As String) As String
         Dim ws As New ClientSMS.SmsAlertService
-        Dim s As String = CalculaHash(Contrassenya)
-        Envia = ws.sendSMS(Usuari, s, TelDesti, Texte, Remitent, strData, Hora)
+        Envia = ws.sendSMS(Usuari, CalculaHash(Contrassenya), TelDesti, Texte, Remitent, strData, Hora)
     End Function
     Public Function Estat(ByVal Usuari As String, ByVal Contrassenya As String, ByVal IdMissatge As String, ByVal NumTel As String) As String
         Dim ws As New ClientSMS.SmsAlertService
-        Dim s As String = CalculaHash(Contrassenya)
-        Estat = ws.statusSMS(Usuari, s, IdMissatge, NumTel)
+        Estat = ws.statusSMS(Usuari, CalculaHash(Contrassenya), IdMissatge, NumTel)
     End Function
 End Class

@@ -7,7 +7,7 @@ Module modEncriptacio
     Private Const TamanyClau As Integer = 24
     Private Const CaracterPerOmplir As Char = "X"
 
-    Private baitsIV As Byte() = {121, 241, 10, 1, 132, 74, 11, 39, _
+    Private IVBytes As Byte() = {121, 241, 10, 1, 132, 74, 11, 39, _
      255, 91, 45, 78, 14, 211, 22, 62}
 
     Public Function EncriptaString128(ByVal Entrada As String, _
@@ -35,7 +35,7 @@ Module modEncriptacio
             ' amb la funció de transformació Triple DES
             Dim Encriptador As CryptoStream
             Encriptador = New CryptoStream(MemStream, _
-             TripleDes.CreateEncryptor(ClauBytes, baitsIV), _
+             TripleDes.CreateEncryptor(ClauBytes, IVBytes), _
              CryptoStreamMode.Write)
             ' Escriu el missatge xifrat al Crypto stream
             Encriptador.Write(MissatgeBytes, 0, MissatgeBytes.Length)
@@ -89,7 +89,7 @@ Module modEncriptacio
             ' i les dades desencriptades les llegeix
             ' amb el mètode Read.
             Desencriptador = New CryptoStream(MemStream, _
-             TripleDes.CreateDecryptor(ClauBytes, baitsIV), _
+             TripleDes.CreateDecryptor(ClauBytes, IVBytes), _
              CryptoStreamMode.Read)
             Desencriptador.Read(PerDesencriptar, 0, _
              PerDesencriptar.Length)
@@ -112,7 +112,7 @@ Module modEncriptacio
         ' de cadena alfa-numèrica, emprant l'algorisme Secure
         ' Hash Algorithm v.1 (SHA-1)
         '
-        Dim hexval, hex_val As String
+        Dim hexval As String
         Dim i As Integer
         CalculaHash = ""
         Dim SHAAlgorisme As SHA1
@@ -125,9 +125,8 @@ Module modEncriptacio
         HashBytes = SHAAlgorisme.ComputeHash(Bytes)
         ' Convertir els bytes a text
         For i = 0 To UBound(HashBytes)
-            hex_val = Hex(HashBytes(i))
             ' Convertir a hex
-            hexval = "00" + hex_val
+            hexval = "00" + Hex(HashBytes(i))
             hexval = Right(hexval, 2)
             CalculaHash = CalculaHash & hexval
         Next
