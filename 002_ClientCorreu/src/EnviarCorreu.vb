@@ -22,7 +22,6 @@ Public Class EnviarCorreu
                                   ByVal UtilitzarSSL As Boolean) As String
 
         Dim Missatge As New clsEnviarCorreuNet
-        Dim Resultat As String
 
         Missatge.AdrecaDe = AdrecaRemitent
         Missatge.NomDe = NomRemitent
@@ -43,9 +42,7 @@ Public Class EnviarCorreu
         Missatge.ContrassenyaSMTP = ContrassenyaSMTP
         Missatge.FerServirSSL = UtilitzarSSL
 
-        Resultat = Missatge.Enviar()
-
-        Return Resultat
+        Return Missatge.Enviar()
 
     End Function
 

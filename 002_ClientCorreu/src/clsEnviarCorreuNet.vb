@@ -470,7 +470,7 @@ Public Class clsEnviarCorreuNet
         If MVAlternativa IsNot Nothing Then MVAlternativa.LinkedResources.Clear()
         If SMTP IsNot Nothing Then SMTP.Dispose()
         CorreuSortint.Dispose()
-        Return (Resultat)
+        Return Resultat
     End Function
 
     ' ---------------------------------------------------------------------

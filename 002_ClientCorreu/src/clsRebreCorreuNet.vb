@@ -146,9 +146,9 @@ Public Class clsRebreCorreuNet
 
         ' The password is sent untrimmed, unlike the user name.
         EnviaDadesServidor(CanalCom, "PASS " & ContrassenyaPOPIntern & vbCrLf)
-        Dim ResposcontrassenyaPOP As String = RebreDadesServidor(CanalCom, 2)
+        Dim RespostaContrassenyaPOP As String = RebreDadesServidor(CanalCom, 2)
 
-        If ResposcontrassenyaPOP.Substring(0, 4) = "-ERR" Then
+        If RespostaContrassenyaPOP.Substring(0, 4) = "-ERR" Then
             Neteja()
             Return False
         End If
@@ -292,11 +292,11 @@ Public Class clsRebreCorreuNet
         ConnexioOberta = False
     End Sub
 
-    Private Sub EnviaDadesServidor(ByVal Canal As IO.Stream, ByVal sString As String)
+    Private Sub EnviaDadesServidor(ByVal Canal As IO.Stream, ByVal Dades As String)
 
         ' Commands are encoded as ASCII, so non-ASCII characters in the user or password become
         ' "?".
-        Dim bytes() As Byte = System.Text.Encoding.ASCII.GetBytes(sString.ToCharArray)
+        Dim bytes() As Byte = System.Text.Encoding.ASCII.GetBytes(Dades)
         Canal.Write(bytes, 0, bytes.Length)
 
     End Sub
