@@ -457,12 +457,9 @@ Public Class clsEnviarCorreuNet
             ' ----------------------------------------------------------------
             SMTP.Send(CorreuSortint)
             Resultat = "OK"
-        Catch ex As FormatException
-            Resultat = "ER: " + ex.Message
-        Catch ex As System.Net.Mail.SmtpException
-            Resultat = "ER: " + ex.Message
         Catch ex As Exception
-            ' An attachment that can't be opened or an empty address, for example.
+            ' A malformed address, the server's refusal or an attachment that can't be opened,
+            ' for example.
             Resultat = "ER: " + ex.Message
         End Try
         ' The linked images belong to this object and serve the next send too, so disposing the
